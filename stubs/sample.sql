@@ -32,6 +32,6 @@ INSERT INTO ActPay1 (acmYear, acmNo, acpPayYear, acpPayNo, acpPayNo1, acpPayYear
  (115, 1, 115, 1, 1, 115, 2, 1, 'G01', '文具轉正', '2026/02/01', '2026/02/02'),
  (115, 2, 115, 3, 1, 115, 3, 1, NULL, '高鐵票轉正', '2026/03/01', '2026/03/02');
 INSERT INTO ActPayVisa1 (acmYear, acmNo, acmNo1, acmNo2, acvNo, acvNo1, acvNo2, acpPayYear, acpPayNo, acvSubNo, acpPayNo1, acvSubNo1, acvOutlayYear,
-  acvPlanCode, acvOutlayCode, acvMoney, acvAdjustMoney, acvTranID, acvExchNo, acvWTranID, acvWTranID1, acvWExchNo, acvWExchNo1, acvWExchMakeDate, acvWExchPassDate) VALUES
- (115, 1, 0, 0, 1, 0, 0, 115, 1, 1, 1, 1, 115, 'P100', 'O21', 800, 200, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL),
- (115, 2, 0, 0, 1, 0, 0, 115, 3, 1, 1, 1, 115, 'P200', 'O11', 3000, 0, 'T13', 'W115013', 'T13', NULL, 'W115013', NULL, '115/03/01', '115/03/02');
+  acvPlanCode, acvOutlayCode, acvMemo, acvMoney, acvAdjustMoney, acvTranID, acvExchNo, acvWTranID, acvWTranID1, acvWExchNo, acvWExchNo1, acvWExchMakeDate, acvWExchPassDate) VALUES
+ (115, 1, 0, 0, 1, 0, 0, 115, 1, 1, 1, 1, 115, 'P100', 'O21', '文具轉正', 800, 200, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL),
+ (115, 2, 0, 0, 1, 0, 0, 115, 3, 1, 1, 1, 115, 'P200', 'O11', '高鐵票轉正', 3000, 0, 'T13', 'W115013', 'T13', NULL, 'W115013', NULL, '115/03/01', '115/03/02');
