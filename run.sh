@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
 # Builds, starts, stops and tests the voucher page on this machine:
 #   ./run.sh start   PostgreSQL (loaded afresh), the SQL Server stand-in, fastcgi-mono-server4 and nginx; prints the page's address
-#   ./run.sh stop    ends what start started
+#   ./run.sh stop    ends what start started, PostgreSQL too
 #   ./run.sh test    start, the tests, stop
 # Settings: WEB_PORT (8080), FASTCGI_PORT (9000); the stand-in's port is 1433, as src/Web.config names it.
 set -euo pipefail
@@ -30,7 +30,7 @@ database() {
   pg_ctlcluster 15 main start 2>/dev/null || pg_ctlcluster 15 main status >/dev/null
   runuser -u postgres -- psql -qtc "SELECT 1 FROM pg_roles WHERE rolname='voucher'" | grep -q 1 ||
     runuser -u postgres -- psql -qc "CREATE ROLE voucher LOGIN PASSWORD 'voucher'"
-  runuser -u postgres -- psql -qc "DROP DATABASE IF EXISTS voucher" -c "CREATE DATABASE voucher OWNER voucher"
+  runuser -u postgres -- psql -qc "DROP DATABASE IF EXISTS voucher" -c "CREATE DATABASE voucher OWNER voucher ENCODING 'UTF8' LC_COLLATE 'C' LC_CTYPE 'C' TEMPLATE template0"
   PGPASSWORD=voucher psql -h 127.0.0.1 -U voucher -d voucher -q -v ON_ERROR_STOP=1 -f src/App_Data/schema.sql -f stubs/sample.sql
 }
 
@@ -78,7 +78,7 @@ stop() {
     [ -f "$RUN/$p.pid" ] && { kill "$(cat "$RUN/$p.pid")" 2>/dev/null || true; rm -f "$RUN/$p.pid"; }
   done
   pkill -f "fastcgi-mono-server4.exe /applications=/:$ROOT/src" 2>/dev/null || true
-  return 0
+  pg_ctlcluster 15 main stop 2>/dev/null || true
 }
 
 case "${1:-}" in
