@@ -262,7 +262,7 @@ Public Class TdsSession
             myOut.Flush()
             parOut.Write(myResults.ToArray())
             Return True
-        Catch ex As Exception When TypeOf ex Is PostgresException OrElse TypeOf ex Is NpgsqlException OrElse TypeOf ex Is InvalidOperationException
+        Catch ex As Exception When TypeOf ex Is NpgsqlException OrElse TypeOf ex Is InvalidOperationException
             WriteError(parOut, If(TypeOf ex Is PostgresException, CType(ex, PostgresException).MessageText, ex.Message))
             WriteDone(parOut, If(parDoneToken = &HFF, &HFE, &HFD), DONE_ERROR, 0, 0)
             Return False
