@@ -26,7 +26,7 @@ Public Class TdsSession
                 Select Case myType
                     Case &H12 : WritePreLogin(myOut)
                     Case &H10 : Login(myOut)
-                    Case &H1 : RunBatch(myOut, Encoding.Unicode.GetString(myData, SkipHeaders(myData), myData.Length - SkipHeaders(myData)))
+                    Case &H1 : RunBatch(myOut, myData)
                     Case &H3 : RunRpc(myOut, myData)
                     Case &HE : RunTransaction(myOut, myData)
                     Case &H6 : WriteDone(myOut, &HFD, &H20, 0, 0)
@@ -162,8 +162,10 @@ Public Class TdsSession
         myTrn = Nothing
     End Sub
 
-    Private Sub RunBatch(ByVal parOut As BinaryWriter, ByVal parSql As String)
-        Using myCm As New NpgsqlCommand(parSql, myPg, myTrn)
+    ' SQL batch: the statement text in UCS-2 after the headers
+    Private Sub RunBatch(ByVal parOut As BinaryWriter, ByVal parData As Byte())
+        Dim myStart As Integer = SkipHeaders(parData)
+        Using myCm As New NpgsqlCommand(Encoding.Unicode.GetString(parData, myStart, parData.Length - myStart), myPg, myTrn)
             RunCommand(parOut, myCm, &HFD)
         End Using
     End Sub
