@@ -325,7 +325,7 @@ Public Class FrmGBA2Voucher
                     .Add(New SqlParameter("@SDate", parBDate))
                 End If
                 If parEDate <> Nothing Then
-                    parBDate = ToolsFun.WebDateFun.StrToDate(parBDate, 31)
+                    parEDate = ToolsFun.WebDateFun.StrToDate(parEDate, 31)
                     .Add(New SqlParameter("@EDate", parEDate))
                 End If
                 If parOulYear > 0 Then .Add(New SqlParameter("@parOulYear", parOulYear))
@@ -505,8 +505,13 @@ Public Class FrmGBA2Voucher
             .CommandText &= " Order By acpGroupNo Desc,  M.acmWordNum Desc "
 
         End With
-        Dim myDt As DataTable = ToolsFun.MsDbFun.GetDbTable(sSqlCm, Nothing, Nothing, -1)
-        Return myDt
+        Try
+            Dim myDt As DataTable = ToolsFun.MsDbFun.GetDbTable(sSqlCm, Nothing, Nothing, -1)
+            Return myDt
+        Finally
+            sSqlCm.Dispose()
+            ToolsFun.MsDbFun.CloseConn(Sqlcn)
+        End Try
     End Function
 
 
@@ -839,7 +844,7 @@ Public Class FrmGBA2Voucher
                     .Add(New SqlParameter("@SDate", parBDate))
                 End If
                 If parEDate <> Nothing Then
-                    parBDate = ToolsFun.WebDateFun.StrToDate(parBDate, 31)
+                    parEDate = ToolsFun.WebDateFun.StrToDate(parEDate, 31)
                     .Add(New SqlParameter("@EDate", parEDate))
                 End If
                 If parAcmWordNum <> Nothing Then .Add(New SqlParameter("@parAcmWordNum", parAcmWordNum))
