@@ -270,7 +270,7 @@ Public Class FrmGBA2Voucher
         End If
         If parAcmYear <= 0 Then parAcmYear = ToolsFun.WebDateFun.GetWorkCYear(Nothing, 0)
 
-        Dim Sqlcn As New SqlConnection
+        Dim Sqlcn As SqlConnection
         Sqlcn = ToolsFun.MsDbFun.NewConn(Nothing, Nothing)
         Sqlcn.Open()
         Dim sSqlCm As New SqlCommand
@@ -382,7 +382,7 @@ Public Class FrmGBA2Voucher
         End If
         If parAcmYear <= 0 Then parAcmYear = ToolsFun.WebDateFun.GetWorkCYear(Nothing, 0)
 
-        Dim Sqlcn As New SqlConnection
+        Dim Sqlcn As SqlConnection
         Sqlcn = ToolsFun.MsDbFun.NewConn(Nothing, Nothing)
         Sqlcn.Open()
         Dim sSqlCm As New SqlCommand
@@ -558,7 +558,6 @@ Public Class FrmGBA2Voucher
     Optional ByVal parAcvExchPassDate As String = Nothing, _
     Optional ByVal parAcvExchMakeDate1 As String = Nothing, _
     Optional ByVal parAcvExchPassDate1 As String = Nothing)
-        Dim mySql As String
         With parSqlCm
             If .Parameters.Count > 0 Then .Parameters.Clear()
             '一般來說acvWExchMakeDate與acvWExchPassDate同起同落(應該同時更新)
@@ -628,7 +627,6 @@ Public Class FrmGBA2Voucher
         Optional ByVal parAcvExchPassDate As String = Nothing, _
         Optional ByVal parAcvExchMakeDate1 As String = Nothing, _
         Optional ByVal parAcvExchPassDate1 As String = Nothing)
-        Dim mySql As String
         With parSqlCm
             If .Parameters.Count > 0 Then .Parameters.Clear()
             '一般來說acvExchMakeDate與acvExchPassDate同起同落(應該同時更新)
@@ -822,7 +820,7 @@ Public Class FrmGBA2Voucher
         End If
         If parAcmYear <= 0 Then parAcmYear = ToolsFun.WebDateFun.GetWorkCYear(Nothing, 0)
 
-        Dim Sqlcn As New SqlConnection
+        Dim Sqlcn As SqlConnection
         Sqlcn = ToolsFun.MsDbFun.NewConn(Nothing, Nothing)
         Sqlcn.Open()
         Dim sSqlCm As New SqlCommand
