@@ -525,25 +525,25 @@ Public Class FrmGBA2Voucher
            e.Item.ItemType = ListItemType.AlternatingItem Or _
            e.Item.ItemType = ListItemType.EditItem Then
             e.Item.Cells(1).Text = DB.Base.BIZ.BaseBiz.WDateToCDate(e.Item.Cells(1).Text)
-            Dim txt1 As TextBox = CType(e.Item.Cells(15).FindControl("txtacvExchMakeDate"), TextBox)
-            Dim txt2 As TextBox = CType(e.Item.Cells(15).FindControl("txtacvExchPassDate"), TextBox)
-            txt1.Text = DB.Base.BIZ.BaseBiz.WDateToCDate(txt1.Text)
-            txt2.Text = DB.Base.BIZ.BaseBiz.WDateToCDate(txt2.Text)
+            Dim txtMakeDate As TextBox = CType(e.Item.Cells(15).FindControl("txtacvExchMakeDate"), TextBox)
+            Dim txtPassDate As TextBox = CType(e.Item.Cells(15).FindControl("txtacvExchPassDate"), TextBox)
+            txtMakeDate.Text = DB.Base.BIZ.BaseBiz.WDateToCDate(txtMakeDate.Text)
+            txtPassDate.Text = DB.Base.BIZ.BaseBiz.WDateToCDate(txtPassDate.Text)
         End If
     End Sub
     'page comes to next page
     Private Sub DataGrid1_PageIndexChanged(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridPageChangedEventArgs) Handles DataGrid1.PageIndexChanged
-        Dim Index As Integer
+        Dim myPageCount As Integer
         DataGrid1.CurrentPageIndex = e.NewPageIndex
 
         Dim myDt As DataTable
         myDt = LoadDataSet(-1)
 
-        Index = myDt.Rows.Count \ DataGrid1.PageSize
+        myPageCount = myDt.Rows.Count \ DataGrid1.PageSize
         If (myDt.Rows.Count Mod DataGrid1.PageSize) > 0 Then
-            Index += 1
+            myPageCount += 1
         End If
-        If e.NewPageIndex > Index - 1 Then DataGrid1.CurrentPageIndex = Index - 1
+        If e.NewPageIndex > myPageCount - 1 Then DataGrid1.CurrentPageIndex = myPageCount - 1
         DataGrid1.DataSource = myDt
         DataGrid1.DataBind()
     End Sub
